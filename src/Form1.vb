@@ -214,6 +214,7 @@ Public Class Form1
                     _OutputData("---Webブラウザへの応答---" + vbCrLf + TmpSendBuf)
                 Else
                     'コンテントへの応答---------------------------------------------------------
+                    ConCloseFlg = True
 
                     Try
                         FullPath = ResolveServicePath(UrlStr)

@@ -34,6 +34,15 @@ Public Class ServerTests
     End Sub
 
     <Fact>
+    Public Sub ContentFileIsSentAndTheConnectionClosed()
+        Using server As New RunningServer()
+            Dim png = New Byte() {&H89, &H50, &H4E, &H47, 0, &HFF, &H80, 10}
+            File.WriteAllBytes(server.Folder() & "b.png", png)
+            Assert.Equal(png, server.SendBytes("GET /b.png HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf & vbCrLf))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LogShowsTheRequestAndClearEmptiesIt()
         Using server As New RunningServer()
             server.Get("logged.html")
