@@ -69,8 +69,8 @@ Public Class RunningServer
         Return SJIS.GetString(SendBytes(request))
     End Function
 
-    Public Function [Get](path As String) As String
-        Return Send("GET /" & path & " HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+    Public Function [Get](path As String, Optional headers As String = "") As String
+        Return Send("GET /" & path & " HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf & headers & "Connection: close" & vbCrLf & vbCrLf)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

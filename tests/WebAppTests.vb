@@ -16,4 +16,40 @@ Public Class WebAppTests
             Assert.StartsWith("1,Chai,", Body(server.Get("table.shtml?table_name=Products")))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub FormDataIsEchoed()
+        Using server As New RunningServer()
+            Dim param2 = String.Concat(RunningServer.SJIS.GetBytes("日本語").Select(Function(b) "%" & b.ToString("X2")))
+            Dim body = "param1=abc&param2=" & param2
+            Dim answer = server.Send("POST /webapp.shtml HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf &
+                                     "Content-Type: application/x-www-form-urlencoded" & vbCrLf &
+                                     "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & body)
+            Assert.Contains("<b>abc<br>日本語</b>", answer)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CookiesAreSetAndReadBack()
+        Using server As New RunningServer()
+            Assert.Contains("Set-Cookie: ck_name1=こんにちは&ck_name2=世界のみなさん" & vbCrLf, server.Get("webapp3.shtml"))
+            Assert.Contains("こんにちは<br>世界のみなさん",
+                            server.Get("webapp3.shtml", "Cookie: ck_name1=こんにちは&ck_name2=世界のみなさん" & vbCrLf))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LinksLeadToTheSamplePages()
+        Using server As New RunningServer()
+            Dim site = "http://" & Net.Dns.GetHostName() & ":" & server.Port & "/"
+            Assert.Equal(New Object() {site & "webapp.shtml", site & "webapp3.shtml"},
+                         server.UI(Function() New Object() {server.Form.LinkLabel1.Links(0).LinkData, server.Form.LinkLabel2.Links(0).LinkData}))
+            Dim page = server.Get("webapp.shtml")
+            Assert.StartsWith("HTTP/1.1 200 OK", page)
+            Assert.Contains("<title>サンプルWebアプリケーション</title>", page)
+            page = server.Get("webapp3.shtml")
+            Assert.StartsWith("HTTP/1.1 200 OK", page)
+            Assert.Contains("<title>サンプル cookie Webアプリケーション</title>", page)
+        End Using
+    End Sub
 End Class
