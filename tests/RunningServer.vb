@@ -14,10 +14,10 @@ Public Class RunningServer
         Dim shown As New ManualResetEvent(False)
         Dim window As Form1 = Nothing
         Dim uiThread As New Thread(Sub()
-                                 window = New Form1()
-                                 AddHandler window.Shown, Sub() shown.Set()
-                                 System.Windows.Forms.Application.Run(window)
-                             End Sub)
+                                       window = New Form1()
+                                       AddHandler window.Shown, Sub() shown.Set()
+                                       System.Windows.Forms.Application.Run(window)
+                                   End Sub)
         uiThread.SetApartmentState(ApartmentState.STA)
         uiThread.IsBackground = True
         uiThread.Start()
@@ -67,6 +67,11 @@ Public Class RunningServer
 
     Public Function Send(request As String) As String
         Return SJIS.GetString(SendBytes(request))
+    End Function
+
+    ''' <summary>What follows the headers of an answer.</summary>
+    Public Shared Function Body(answer As String) As String
+        Return answer.Substring(answer.IndexOf(vbCrLf & vbCrLf) + 4)
     End Function
 
     Public Function [Get](path As String, Optional headers As String = "") As String

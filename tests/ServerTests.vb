@@ -22,7 +22,7 @@ Public Class ServerTests
         Using server As New RunningServer()
             File.WriteAllText(server.Folder() & "static.html", "<p>静的なページ</p>", RunningServer.SJIS)
             Dim answer = server.Get("static.html")
-            Dim body = answer.Substring(answer.IndexOf(vbCrLf & vbCrLf) + 4)
+            Dim body = RunningServer.Body(answer)
             Assert.StartsWith("HTTP/1.1 200 OK" & vbCrLf, answer)
             Assert.Contains("Content-Length: " & RunningServer.SJIS.GetByteCount(body) & vbCrLf, answer)
             Assert.Equal("<p>静的なページ</p>", body)
