@@ -32,6 +32,8 @@ Public Class RunningServer
                Form.btnStart.PerformClick()
                Return Nothing
            End Function)
+        Assert.True(SpinWait.SpinUntil(Function() Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().
+                                            GetActiveTcpListeners().Any(Function(listener) listener.Port = Port), 10000), "the server does not listen")
     End Sub
 
     ''' <summary>Runs fn on the window's thread.</summary>
