@@ -162,7 +162,7 @@ Public Class Form1
         GRecBuff = strBuf + vbCrLf
         GCookie_Header = ""
         _OutputData("---Webブラウザから受信した要求---" + vbCrLf + strBuf)
-        Select Case UCase(Mid(strBuf, 1, InStr(strBuf, " ") - 1))
+        Select Case UCase(Split(strBuf, " ")(0))
             Case "GET", "POST"
                 'connectionの判断
                 'postのとき文字列が連結されていることがあるため、GETと切り離し
@@ -232,6 +232,8 @@ Public Class Form1
                     GetSendData = ReadData
                 End If
             Case Else
+                ConCloseFlg = True
+                GetSendData = System.Text.Encoding.Default.GetBytes("HTTP/1.1 501 Not Implemented" + vbCrLf + "Connection: close" + vbCrLf + vbCrLf)
         End Select
         GRecBuff = ""
     End Function

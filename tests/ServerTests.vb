@@ -30,6 +30,10 @@ Public Class ServerTests
             Dim missing = server.Get("missing.html")
             Assert.StartsWith("HTTP/1.1 200 OK" & vbCrLf & vbCrLf, missing)
             Assert.Contains("FileNotFoundException", missing)
+
+            ' a block with no space is no request: it is answered, and the server goes on
+            server.Send("HELLO" & vbCrLf & vbCrLf)
+            Assert.Equal(body, RunningServer.Body(server.Get("static.html")))
         End Using
     End Sub
 
