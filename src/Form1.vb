@@ -135,6 +135,8 @@ Public Class Form1
             _SendOne(TargetSocket, SendData)
 
             state.sb.Remove(0, state.sb.Length)
+            '同じ接続の次の要求を受信
+            If ConCloseFlg = False Then TargetSocket.BeginReceive(state.buffer, 0, 1024, 0, New AsyncCallback(AddressOf CallbackReceive), state)
         Else
             TargetSocket.BeginReceive(state.buffer, 0, 1024, 0, New AsyncCallback(AddressOf CallbackReceive), state)
         End If
@@ -308,14 +310,14 @@ Public Class Form1
         'MREventReceiveListの設定
         MREventReceiveList = New System.Collections.ArrayList
         For uIndex = 0 To _ThreadNumber - 1
-            MREventReceiveList.Add(MREventReceive)
+            MREventReceiveList.Add(New System.Threading.ManualResetEvent(False))
 
             ReDim Preserve ReceiveThread(uIndex + 1)
             ReDim Preserve ThreadUserCount(uIndex + 1)
             ThreadUserCount(uIndex) = 0
 
             ReceiveThread(uIndex) = New Thread(AddressOf Receive)
-            ReceiveThread(uIndex).Start()
+            ReceiveThread(uIndex).Start(uIndex)
         Next
 
         'Accept用スレッドの生成------------------------------------------------------------------
@@ -443,10 +445,10 @@ Public Class Form1
     ''' クライアントからの受信をする
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub Receive()
+    Private Sub Receive(ByVal uIndex As Object)
 
         '！MREventReceiveのスレッドオブジェクトを設定
-        MREventReceive = MREventReceiveList(MREventReceiveList.Count - 1)
+        Dim MREventReceive As System.Threading.ManualResetEvent = MREventReceiveList(uIndex)
 
         Do
             MREventReceive.WaitOne()
