@@ -130,13 +130,16 @@ Public Class Form1
         Dim tmpSP As Integer = InStr(tmpSend, vbCrLf & vbCrLf)
 
         If tmpSP > 0 Then
-            Dim SendData() As Byte = GetSendData(state.sb.ToString())
+            SyncLock ConCloseList
+                Dim SendData() As Byte = GetSendData(state.sb.ToString())
+                If ConCloseFlg = True Then ConCloseList.Add(TargetSocket)
 
-            _SendOne(TargetSocket, SendData)
+                _SendOne(TargetSocket, SendData)
 
-            state.sb.Remove(0, state.sb.Length)
-            '同じ接続の次の要求を受信
-            If ConCloseFlg = False Then TargetSocket.BeginReceive(state.buffer, 0, 1024, 0, New AsyncCallback(AddressOf CallbackReceive), state)
+                state.sb.Remove(0, state.sb.Length)
+                '同じ接続の次の要求を受信
+                If ConCloseFlg = False Then TargetSocket.BeginReceive(state.buffer, 0, 1024, 0, New AsyncCallback(AddressOf CallbackReceive), state)
+            End SyncLock
         Else
             TargetSocket.BeginReceive(state.buffer, 0, 1024, 0, New AsyncCallback(AddressOf CallbackReceive), state)
         End If
@@ -147,6 +150,8 @@ Public Class Form1
     Dim GURLString As String
     Dim GRecBuff As String
     Dim ConCloseFlg As Boolean = False
+    '送信後に切断するソケット
+    Dim ConCloseList As New System.Collections.ArrayList
     Private Function GetSendData(ByVal strBuf As String) As Byte()
 
         ' 一度送信したら接続を切る設定解除
@@ -285,9 +290,12 @@ Public Class Form1
 
     Private Sub AppCallbackSend(ByVal SocketHandler As System.Net.Sockets.Socket)
 
-        If ConCloseFlg = True Then
-            _DisconnectionUser(SocketHandler)
-        End If
+        SyncLock ConCloseList
+            If ConCloseList.Contains(SocketHandler) Then
+                ConCloseList.Remove(SocketHandler)
+                _DisconnectionUser(SocketHandler)
+            End If
+        End SyncLock
     End Sub
 
     'テキストボックスに表示するスレッド
@@ -397,32 +405,34 @@ Public Class Form1
 
         MREventAccept.Set()
         '！ClientAccesses（ユーザーのコレクション）にSocketHandlerを追加
-        ClientAccesses.Add(SocketHandler)
+        SyncLock ClientAccesses
+            ClientAccesses.Add(SocketHandler)
 
-        '！ReceiveのためのHandlerを設定
-        FSocketHandler = SocketHandler
+            '！ReceiveのためのHandlerを設定
+            FSocketHandler = SocketHandler
 
-        'ユーザー数の一番少ないスレッド番号のThreadIndexを取得
-        CountUserCount = ThreadUserCount(0)
-        TheradUser = 0
+            'ユーザー数の一番少ないスレッド番号のThreadIndexを取得
+            CountUserCount = ThreadUserCount(0)
+            TheradUser = 0
 
-        For uIndex = 1 To _ThreadNumber - 1
-            If CountUserCount > ThreadUserCount(uIndex) Then
-                CountUserCount = ThreadUserCount(uIndex)
-                TheradUser = uIndex
-            End If
-        Next
-        ThreadIndex = TheradUser
+            For uIndex = 1 To _ThreadNumber - 1
+                If CountUserCount > ThreadUserCount(uIndex) Then
+                    CountUserCount = ThreadUserCount(uIndex)
+                    TheradUser = uIndex
+                End If
+            Next
+            ThreadIndex = TheradUser
 
-        '接続したユーザーのThreadIndexを設定
-        ReDim Preserve Thread_ClientAccesses(ClientAccesses.Count)
-        Thread_ClientAccesses(ClientAccesses.Count) = ThreadIndex
+            '接続したユーザーのThreadIndexを設定
+            ReDim Preserve Thread_ClientAccesses(ClientAccesses.Count)
+            Thread_ClientAccesses(ClientAccesses.Count) = ThreadIndex
 
-        ThreadUserCount(ThreadIndex) = ThreadUserCount(ThreadIndex) + 1
+            ThreadUserCount(ThreadIndex) = ThreadUserCount(ThreadIndex) + 1
 
-        ' タイムアウトの初期設定
-        ReDim Preserve Time_ClientAccesses(ClientAccesses.Count)
-        Time_ClientAccesses(ClientAccesses.Count) = Now
+            ' タイムアウトの初期設定
+            ReDim Preserve Time_ClientAccesses(ClientAccesses.Count)
+            Time_ClientAccesses(ClientAccesses.Count) = Now
+        End SyncLock
 
         'アプリケーションにコールバック
         AppCallbackAccept(SocketHandler)
@@ -517,12 +527,14 @@ Public Class Form1
         Try
             SocketHandler.BeginSend(byteData, 0, byteData.Length, 0, New AsyncCallback(AddressOf CallbackSend), SocketHandler)
         Catch ex As Exception
-            For i = 0 To ClientAccesses.Count - 1
-                If CType(ClientAccesses(i), System.Net.Sockets.Socket) Is SocketHandler Then
-                    RemoveUser(i)
-                    Exit For
-                End If
-            Next
+            SyncLock ClientAccesses
+                For i = 0 To ClientAccesses.Count - 1
+                    If CType(ClientAccesses(i), System.Net.Sockets.Socket) Is SocketHandler Then
+                        RemoveUser(i)
+                        Exit For
+                    End If
+                Next
+            End SyncLock
         End Try
     End Sub
 
@@ -585,12 +597,14 @@ Public Class Form1
     Private Sub TimeSet(ByVal SocketHandler As System.Net.Sockets.Socket)
         Dim i As Integer
 
-        For i = 0 To ClientAccesses.Count - 1
-            If CType(ClientAccesses(i), System.Net.Sockets.Socket) Is SocketHandler Then
-                Time_ClientAccesses(i + 1) = Now
-                Exit For
-            End If
-        Next
+        SyncLock ClientAccesses
+            For i = 0 To ClientAccesses.Count - 1
+                If CType(ClientAccesses(i), System.Net.Sockets.Socket) Is SocketHandler Then
+                    Time_ClientAccesses(i + 1) = Now
+                    Exit For
+                End If
+            Next
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -601,13 +615,15 @@ Public Class Form1
     Private Sub _DisconnectionUser(ByVal SocketHandler As System.Net.Sockets.Socket)
         Dim i As Integer
 
-        For i = 0 To ClientAccesses.Count - 1
-            If CType(ClientAccesses(i), System.Net.Sockets.Socket) Is SocketHandler Then
-                'ユーザーコレクションから削除
-                RemoveUser(i)
-                Exit For
-            End If
-        Next
+        SyncLock ClientAccesses
+            For i = 0 To ClientAccesses.Count - 1
+                If CType(ClientAccesses(i), System.Net.Sockets.Socket) Is SocketHandler Then
+                    'ユーザーコレクションから削除
+                    RemoveUser(i)
+                    Exit For
+                End If
+            Next
+        End SyncLock
 
         AppDisconnectionUser(SocketHandler)
         SocketHandler.Shutdown(SocketShutdown.Both)
@@ -658,27 +674,29 @@ Public Class Form1
         Dim uIndex As Integer
         Dim SockHandler As System.Net.Sockets.Socket
 
-        For uIndex = ClientAccesses.Count - 1 To 0 Step -1
-            '現在時刻が_TimeOut経っていたら
-            If Now > Time_ClientAccesses(uIndex + 1).AddMilliseconds(_TimeOut) Then
-                Try
-                    SockHandler = ClientAccesses(uIndex)
+        SyncLock ClientAccesses
+            For uIndex = ClientAccesses.Count - 1 To 0 Step -1
+                '現在時刻が_TimeOut経っていたら
+                If Now > Time_ClientAccesses(uIndex + 1).AddMilliseconds(_TimeOut) Then
+                    Try
+                        SockHandler = ClientAccesses(uIndex)
 
-                    If _TimeOutCheckType = "Time" Then
-                        'ユーザーコレクションから削除
-                        RemoveUser(uIndex)
-                        SockHandler.Shutdown(SocketShutdown.Both)
-                        SockHandler.Close()
-                    Else
-                        'データを送信し閉じているならば接続が切れていると判断する
-                        _SendOne(SockHandler, _CheckTimeOutData)
-                    End If
+                        If _TimeOutCheckType = "Time" Then
+                            'ユーザーコレクションから削除
+                            RemoveUser(uIndex)
+                            SockHandler.Shutdown(SocketShutdown.Both)
+                            SockHandler.Close()
+                        Else
+                            'データを送信し閉じているならば接続が切れていると判断する
+                            _SendOne(SockHandler, _CheckTimeOutData)
+                        End If
 
-                Catch ex As Exception
-                    _OutputData(vbCrLf + ex.ToString())
-                End Try
-            End If
-        Next
+                    Catch ex As Exception
+                        _OutputData(vbCrLf + ex.ToString())
+                    End Try
+                End If
+            Next
+        End SyncLock
 
     End Sub
 

@@ -42,9 +42,28 @@ Public Class ServerTests
                 Loop Until answers.Split({body}, StringSplitOptions.None).Length = 3
             End Using
 
+            ' one connection kept alive: a request in two pieces, then a second request
+            Using client = server.Connect()
+                Dim answers = ""
+                Dim buffer(4095) As Byte
+                For Each part In {"GET /static.ht", "ml HTTP/1.1" & vbCrLf & vbCrLf, "GET /static.html HTTP/1.1" & vbCrLf & vbCrLf}
+                    client.GetStream().Write(RunningServer.SJIS.GetBytes(part), 0, part.Length)
+                    Thread.Sleep(300)
+                Next
+                Do
+                    Dim n = client.GetStream().Read(buffer, 0, buffer.Length)
+                    Assert.NotEqual(0, n)
+                    answers &= RunningServer.SJIS.GetString(buffer, 0, n)
+                Loop Until answers.Split({body}, StringSplitOptions.None).Length = 3
+            End Using
+
             Dim missing = server.Get("missing.html")
             Assert.StartsWith("HTTP/1.1 200 OK" & vbCrLf & vbCrLf, missing)
             Assert.Contains("FileNotFoundException", missing)
+
+            ' a block with no space is no request: it is answered, and the server goes on
+            server.Send("HELLO" & vbCrLf & vbCrLf)
+            Assert.Equal(body, RunningServer.Body(server.Get("static.html")))
 
             ' a block with no space is no request: it is answered, and the server goes on
             server.Send("HELLO" & vbCrLf & vbCrLf)

@@ -16,11 +16,18 @@ Public Class WebAppTests
     Public Sub FormDataIsEchoed()
         Using server As New RunningServer()
             Dim param2 = String.Concat(RunningServer.SJIS.GetBytes("日本語").Select(Function(b) "%" & b.ToString("X2")))
-            Dim body = "param1=abc&param2=" & param2
-            Dim answer = server.Send("POST /webapp.shtml HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf &
+            Dim post = Function(body As String) server.Send("POST /webapp.shtml HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf &
                                      "Content-Type: application/x-www-form-urlencoded" & vbCrLf &
                                      "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & body)
-            Assert.Contains("<b>abc<br>日本語</b>", answer)
+            Assert.Contains("<b>abc<br>日本語</b>", post("param1=abc&param2=" & param2))
+
+            ' two clients at once, while the window is busy: each gets its own values
+            Dim release As New ManualResetEvent(False)
+            server.Form.BeginInvoke(New Action(Sub() release.WaitOne()))
+            Dim answers = {"x", "y"}.Select(Function(v) Tasks.Task.Factory.StartNew(Function() post("param1=" & v), Tasks.TaskCreationOptions.LongRunning)).ToArray()
+            Thread.Sleep(2000)
+            release.Set()
+            Assert.Equal({"<b>x<br></b>", "<b>y<br></b>"}, answers.Select(Function(a) a.Result.Substring(a.Result.IndexOf("<b>"), 12)))
         End Using
     End Sub
 
