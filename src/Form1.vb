@@ -225,7 +225,7 @@ Public Class Form1
 
                     Try
                         FullPath = ResolveServicePath(UrlStr)
-                        ReadStream = New System.IO.BinaryReader(System.IO.File.Open(FullPath, System.IO.FileMode.Open))
+                        ReadStream = New System.IO.BinaryReader(System.IO.File.Open(FullPath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read))
                         ReadData = ReadStream.ReadBytes(FileLen(FullPath))
                         ReadStream.Close()
                     Catch ex As Exception
@@ -236,7 +236,9 @@ Public Class Form1
                         Exit Function
                     End Try
 
-                    GetSendData = ReadData
+                    TmpSendBuf = "HTTP/1.1 200 OK" + vbCrLf + "Content-Length: " + CStr(ReadData.Length) + vbCrLf + "Connection: close" + vbCrLf + _
+                    "Content-Type: " + MimeMapping.GetMimeMapping(FullPath) + vbCrLf + vbCrLf
+                    GetSendData = System.Text.Encoding.Default.GetBytes(TmpSendBuf).Concat(ReadData).ToArray()
                 End If
             Case Else
                 ConCloseFlg = True

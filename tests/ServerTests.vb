@@ -42,32 +42,9 @@ Public Class ServerTests
                 Loop Until answers.Split({body}, StringSplitOptions.None).Length = 3
             End Using
 
-            ' one connection kept alive: a request in two pieces, then a second request
-            Using client = server.Connect()
-                Dim answers = ""
-                Dim buffer(4095) As Byte
-                For Each part In {"GET /static.ht", "ml HTTP/1.1" & vbCrLf & vbCrLf, "GET /static.html HTTP/1.1" & vbCrLf & vbCrLf}
-                    client.GetStream().Write(RunningServer.SJIS.GetBytes(part), 0, part.Length)
-                    Thread.Sleep(300)
-                Next
-                Do
-                    Dim n = client.GetStream().Read(buffer, 0, buffer.Length)
-                    Assert.NotEqual(0, n)
-                    answers &= RunningServer.SJIS.GetString(buffer, 0, n)
-                Loop Until answers.Split({body}, StringSplitOptions.None).Length = 3
-            End Using
-
             Dim missing = server.Get("missing.html")
             Assert.StartsWith("HTTP/1.1 200 OK" & vbCrLf & vbCrLf, missing)
             Assert.Contains("FileNotFoundException", missing)
-
-            ' a block with no space is no request: it is answered, and the server goes on
-            server.Send("HELLO" & vbCrLf & vbCrLf)
-            Assert.Equal(body, RunningServer.Body(server.Get("static.html")))
-
-            ' a block with no space is no request: it is answered, and the server goes on
-            server.Send("HELLO" & vbCrLf & vbCrLf)
-            Assert.Equal(body, RunningServer.Body(server.Get("static.html")))
 
             ' a block with no space is no request: it is answered, and the server goes on
             server.Send("HELLO" & vbCrLf & vbCrLf)
@@ -80,7 +57,11 @@ Public Class ServerTests
         Using server As New RunningServer()
             Dim png = New Byte() {&H89, &H50, &H4E, &H47, 0, &HFF, &H80, 10}
             File.WriteAllBytes(server.Folder() & "b.png", png)
-            Assert.Equal(png, server.SendBytes("GET /b.png HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf & vbCrLf))
+            Using otherReader = File.OpenRead(server.Folder() & "b.png")
+                Assert.Equal(RunningServer.SJIS.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 8" & vbCrLf & "Connection: close" & vbCrLf &
+                                                         "Content-Type: image/png" & vbCrLf & vbCrLf).Concat(png),
+                             server.SendBytes("GET /b.png HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf & vbCrLf))
+            End Using
         End Using
     End Sub
 
