@@ -203,8 +203,9 @@ Public Class Form1
                         ReadStreamString.Close()
                     Catch ex As Exception
                         _OutputData(ex.ToString() + vbCrLf)
-                        TmpSendBuf = "HTTP/1.1 200 OK" + vbCrLf + vbCrLf + _
-                        ex.ToString()
+                        ConCloseFlg = True
+                        TmpSendBuf = "HTTP/1.1 404 Not Found" + vbCrLf + "Connection: close" + vbCrLf + vbCrLf + _
+                        "404 Not Found"
                         GetSendData = System.Text.Encoding.Default.GetBytes(TmpSendBuf)
                         Exit Function
                     End Try
@@ -230,8 +231,8 @@ Public Class Form1
                         ReadStream.Close()
                     Catch ex As Exception
                         _OutputData(ex.ToString() + vbCrLf)
-                        TmpSendBuf = "HTTP/1.1 200 OK" + vbCrLf + "Connection: close" + vbCrLf + vbCrLf + _
-                        ex.ToString()
+                        TmpSendBuf = "HTTP/1.1 404 Not Found" + vbCrLf + "Connection: close" + vbCrLf + vbCrLf + _
+                        "404 Not Found"
                         GetSendData = System.Text.Encoding.Default.GetBytes(TmpSendBuf)
                         Exit Function
                     End Try
@@ -254,6 +255,10 @@ Public Class Form1
         End If
         Dim fullPath As String = Path.GetFullPath(Path.Combine(baseDir, relPath))
         If Not fullPath.StartsWith(baseDir, StringComparison.OrdinalIgnoreCase) Then
+            Throw New UnauthorizedAccessException(relPath)
+        End If
+        'データベースとプログラム自身のファイルは送らない
+        If Array.IndexOf(New String() {".mdb", ".exe", ".dll", ".pdb", ".config"}, LCase(Path.GetExtension(fullPath))) >= 0 Then
             Throw New UnauthorizedAccessException(relPath)
         End If
         Return fullPath

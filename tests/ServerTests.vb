@@ -42,9 +42,9 @@ Public Class ServerTests
                 Loop Until answers.Split({body}, StringSplitOptions.None).Length = 3
             End Using
 
-            Dim missing = server.Get("missing.html")
-            Assert.StartsWith("HTTP/1.1 200 OK" & vbCrLf & vbCrLf, missing)
-            Assert.Contains("FileNotFoundException", missing)
+            Dim missing = server.Send("GET /missing.html HTTP/1.1" & vbCrLf & vbCrLf)
+            Assert.StartsWith("HTTP/1.1 404 Not Found" & vbCrLf, missing)
+            Assert.DoesNotContain("Exception", missing)
 
             ' a block with no space is no request: it is answered, and the server goes on
             server.Send("HELLO" & vbCrLf & vbCrLf)
@@ -62,6 +62,7 @@ Public Class ServerTests
                                                          "Content-Type: image/png" & vbCrLf & vbCrLf).Concat(png),
                              server.SendBytes("GET /b.png HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf & vbCrLf))
             End Using
+            Assert.StartsWith("HTTP/1.1 404 Not Found", server.Get("Northwind.mdb"))
         End Using
     End Sub
 
