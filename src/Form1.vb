@@ -832,7 +832,7 @@ Public Class Form1
 
         TMPParam1 = FormRequest("param1")
         TMPParam2 = FormRequest("param2")
-        WebApp1 = "<b>" & TMPParam1 & "<br>" & TMPParam2 & "</b>"
+        WebApp1 = "<b>" & HttpUtility.HtmlEncode(TMPParam1) & "<br>" & HttpUtility.HtmlEncode(TMPParam2) & "</b>"
     End Function
 
     Private Function WebApp2() As String
@@ -883,7 +883,7 @@ Public Class Form1
     Private Function WebApp4() As String
         Dim tmpStr As String
 
-        tmpStr = CookieRequest("ck_name1") + "<br>" + CookieRequest("ck_name2")
+        tmpStr = HttpUtility.HtmlEncode(CookieRequest("ck_name1")) + "<br>" + HttpUtility.HtmlEncode(CookieRequest("ck_name2"))
         WebApp4 = tmpStr
 
     End Function

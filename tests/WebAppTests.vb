@@ -19,7 +19,7 @@ Public Class WebAppTests
             Dim post = Function(body As String) server.Send("POST /webapp.shtml HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf &
                                      "Content-Type: application/x-www-form-urlencoded" & vbCrLf &
                                      "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & body)
-            Assert.Contains("<b>abc<br>日本語</b>", post("param1=abc&param2=" & param2))
+            Assert.Contains("<b>&lt;i&gt;abc&lt;/i&gt;<br>日本語</b>", post("param1=%3Ci%3Eabc%3C%2Fi%3E&param2=" & param2))
 
             ' two clients at once, while the window is busy: each gets its own values
             Dim release As New ManualResetEvent(False)
@@ -35,8 +35,8 @@ Public Class WebAppTests
     Public Sub CookiesAreSetAndReadBack()
         Using server As New RunningServer()
             Assert.Contains("Set-Cookie: ck_name1=こんにちは&ck_name2=世界のみなさん" & vbCrLf, server.Get("webapp3.shtml"))
-            Assert.Contains("こんにちは<br>世界のみなさん",
-                            server.Get("webapp3.shtml", "Cookie: ck_name1=こんにちは&ck_name2=世界のみなさん" & vbCrLf))
+            Assert.Contains("こんにちは<br>&lt;i&gt;世界のみなさん&lt;/i&gt;",
+                            server.Get("webapp3.shtml", "Cookie: ck_name1=こんにちは&ck_name2=<i>世界のみなさん</i>" & vbCrLf))
         End Using
     End Sub
 
