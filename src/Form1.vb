@@ -852,23 +852,29 @@ Public Class Form1
         If UrlRequest("table_name") = "" Then
         Else
             OleDbCon.ConnectionString = GetConnStr()
-            OleDbCon.Open()
-            TmpSQL = "SELECT * FROM [" & Replace(UrlRequest("table_name"), "]", "") & "]"
-            OleDbCmd = New OleDbCommand(TmpSQL, OleDbCon)
-            OleDbDab = New OleDbDataAdapter
-            OleDbDab.SelectCommand = OleDbCmd
+            Try
+                OleDbCon.Open()
+                TmpSQL = "SELECT * FROM [" & Replace(UrlRequest("table_name"), "]", "") & "]"
+                OleDbCmd = New OleDbCommand(TmpSQL, OleDbCon)
+                OleDbDab = New OleDbDataAdapter
+                OleDbDab.SelectCommand = OleDbCmd
 
-            Dim ds As New DataSet()
-            OleDbDab.Fill(ds, "WebAppDataTable")
-            Dim dt As DataTable = ds.Tables("WebAppDataTable")
+                Dim ds As New DataSet()
+                OleDbDab.Fill(ds, "WebAppDataTable")
+                Dim dt As DataTable = ds.Tables("WebAppDataTable")
 
-            For i = 0 To dt.Rows.Count - 1
-                For j = 0 To dt.Columns.Count - 1
-                    TmpStrD = TmpStrD & CStr("" & dt.Rows(i).Item(j)) & ","
+                For i = 0 To dt.Rows.Count - 1
+                    For j = 0 To dt.Columns.Count - 1
+                        TmpStrD = TmpStrD & CStr("" & dt.Rows(i).Item(j)) & ","
+                    Next
+                    TmpStrD = TmpStrD & "<br>"
                 Next
-                TmpStrD = TmpStrD & "<br>"
-            Next
-            WebApp2 = TmpStrD
+                WebApp2 = TmpStrD
+            Catch ex As Exception
+                _OutputData(ex.ToString() + vbCrLf)
+            Finally
+                OleDbCon.Close()
+            End Try
         End If
 
     End Function

@@ -15,6 +15,10 @@ Namespace Global.System.Data.OleDb
             Connection = New SqliteConnection("Data Source=" & CStr(settings("Data Source")))
             Connection.Open()
         End Sub
+
+        Public Sub Close()
+            If Connection IsNot Nothing Then Connection.Close()
+        End Sub
     End Class
 
     Public Class OleDbCommand

@@ -9,6 +9,7 @@ Public Class WebAppTests
                          "AROUT,Around the Horn,Thomas Hardy,London,UK,<br>",
                          RunningServer.Body(server.Get("table.shtml?table_name=Customers")))
             Assert.Equal("", RunningServer.Body(server.Get("table.shtml?table_name=")))
+            Assert.Equal("", RunningServer.Body(server.Get("table.shtml?table_name=Orders")))
         End Using
     End Sub
 
