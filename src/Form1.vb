@@ -138,10 +138,10 @@ Public Class Form1
 
                 state.sb.Remove(0, state.sb.Length)
                 '同じ接続の次の要求を受信
-                If ConCloseFlg = False Then TargetSocket.BeginReceive(state.buffer, 0, 1024, 0, New AsyncCallback(AddressOf CallbackReceive), state)
+                If ConCloseFlg = False Then TargetSocket.BeginReceive(state.buffer, 0, _buffer_size, SocketFlags.None, New AsyncCallback(AddressOf CallbackReceive), state)
             End SyncLock
         Else
-            TargetSocket.BeginReceive(state.buffer, 0, 1024, 0, New AsyncCallback(AddressOf CallbackReceive), state)
+            TargetSocket.BeginReceive(state.buffer, 0, _buffer_size, SocketFlags.None, New AsyncCallback(AddressOf CallbackReceive), state)
         End If
     End Sub
 
@@ -482,7 +482,7 @@ Public Class Form1
             MREventSocket.Set()
 
             'クライアントからのデータ受信
-            FSocketHandler.BeginReceive(state.buffer, 0, _buffer_size, 0, New AsyncCallback(AddressOf CallbackReceive), state)
+            FSocketHandler.BeginReceive(state.buffer, 0, _buffer_size, SocketFlags.None, New AsyncCallback(AddressOf CallbackReceive), state)
 
             MREventReceive.Reset()
 
@@ -532,7 +532,7 @@ Public Class Form1
         Dim i As Integer
 
         Try
-            SocketHandler.BeginSend(byteData, 0, byteData.Length, 0, New AsyncCallback(AddressOf CallbackSend), SocketHandler)
+            SocketHandler.BeginSend(byteData, 0, byteData.Length, SocketFlags.None, New AsyncCallback(AddressOf CallbackSend), SocketHandler)
         Catch ex As Exception
             SyncLock ClientAccesses
                 For i = 0 To ClientAccesses.Count - 1
@@ -560,7 +560,7 @@ Public Class Form1
         For i = 0 To ClientAccesses.Count - 1
             Try
                 Dim SH As Socket = ClientAccesses(i)
-                SH.BeginSend(byteData, 0, byteData.Length, 0, New AsyncCallback(AddressOf CallbackSend), SH)
+                SH.BeginSend(byteData, 0, byteData.Length, SocketFlags.None, New AsyncCallback(AddressOf CallbackSend), SH)
             Catch ex As Exception
                 ReDim Preserve RemoveThreadUser(UBound(RemoveThreadUser) + 1)
                 RemoveThreadUser(UBound(RemoveThreadUser)) = i
