@@ -720,7 +720,6 @@ Public Class Form1
         Dim EndPos As Integer
         Dim LastEndPos As Integer
         Dim WebAppName As String = ""
-        Dim tmpAppName As String = ""
         Dim TmpSend As String = ""
 
         'WebApp呼び出し
@@ -734,10 +733,9 @@ Public Class Form1
             TmpSend = TmpSend & Mid(strSendBuf, LastEndPos, StartPos - LastEndPos)
             EndPos = InStr(StartPos, strSendBuf, "%>")
             'WebAppを取り出し
-            tmpAppName = Trim(Mid(strSendBuf, StartPos + 2, EndPos - StartPos - 2))
+            WebAppName = Trim(Mid(strSendBuf, StartPos + 2, EndPos - StartPos - 2))
             '実行
-            WebAppName = SelectWebApp(tmpAppName)
-            TmpSend = TmpSend & WebAppName
+            TmpSend = TmpSend & SelectWebApp(WebAppName)
             LastEndPos = EndPos + 2
             StartPos = InStr(LastEndPos, strSendBuf, "<%")
         Loop
@@ -788,13 +786,10 @@ Public Class Form1
     'Cookie保存
 
     Private Sub CookieResponse(ByVal cname As String, ByVal param As String)
-        Dim tmpHeader As String
-
-        tmpHeader = cname & "=" & param
         If GCookie_Header <> "" Then
             GCookie_Header = GCookie_Header + "&"
         End If
-        GCookie_Header = GCookie_Header + tmpHeader
+        GCookie_Header = GCookie_Header & cname & "=" & param
     End Sub
 
     Private Function CookieRequest(ByVal cname As String) As String
@@ -808,10 +803,7 @@ Public Class Form1
 
     'アプリケーションの選択実行
     Private Function SelectWebApp(ByVal sWebAppName As String) As String
-        Dim SelectWebAppName As String
-
-        SelectWebAppName = LCase(sWebAppName)
-        Select Case SelectWebAppName
+        Select Case LCase(sWebAppName)
             Case "webapp1"
                 Return WebApp1()
             Case "webapp2"
@@ -842,11 +834,9 @@ Public Class Form1
         Dim i As Integer
         Dim j As Integer
         Dim TmpSQL As String
-        Dim TMPStr As String
         Dim TmpStrD As String
 
         TmpStrD = ""
-        TMPStr = ""
         OleDbCon = New OleDbConnection
         WebApp2 = ""
         If UrlRequest("table_name") = "" Then
@@ -865,7 +855,7 @@ Public Class Form1
 
                 For i = 0 To dt.Rows.Count - 1
                     For j = 0 To dt.Columns.Count - 1
-                        TmpStrD = TmpStrD & CStr("" & dt.Rows(i).Item(j)) & ","
+                        TmpStrD = TmpStrD & dt.Rows(i).Item(j) & ","
                     Next
                     TmpStrD = TmpStrD & "<br>"
                 Next
@@ -887,10 +877,7 @@ Public Class Form1
     End Function
 
     Private Function WebApp4() As String
-        Dim tmpStr As String
-
-        tmpStr = HttpUtility.HtmlEncode(CookieRequest("ck_name1")) + "<br>" + HttpUtility.HtmlEncode(CookieRequest("ck_name2"))
-        WebApp4 = tmpStr
+        WebApp4 = HttpUtility.HtmlEncode(CookieRequest("ck_name1")) + "<br>" + HttpUtility.HtmlEncode(CookieRequest("ck_name2"))
 
     End Function
 
