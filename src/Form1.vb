@@ -536,7 +536,7 @@ Public Class Form1
         Catch ex As Exception
             SyncLock ClientAccesses
                 For i = 0 To ClientAccesses.Count - 1
-                    If CType(ClientAccesses(i), System.Net.Sockets.Socket) Is SocketHandler Then
+                    If ClientAccesses(i) Is SocketHandler Then
                         RemoveUser(i)
                         Exit For
                     End If
@@ -606,7 +606,7 @@ Public Class Form1
 
         SyncLock ClientAccesses
             For i = 0 To ClientAccesses.Count - 1
-                If CType(ClientAccesses(i), System.Net.Sockets.Socket) Is SocketHandler Then
+                If ClientAccesses(i) Is SocketHandler Then
                     Time_ClientAccesses(i + 1) = Now
                     Exit For
                 End If
@@ -624,7 +624,7 @@ Public Class Form1
 
         SyncLock ClientAccesses
             For i = 0 To ClientAccesses.Count - 1
-                If CType(ClientAccesses(i), System.Net.Sockets.Socket) Is SocketHandler Then
+                If ClientAccesses(i) Is SocketHandler Then
                     'ユーザーコレクションから削除
                     RemoveUser(i)
                     Exit For
