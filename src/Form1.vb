@@ -395,7 +395,7 @@ Public Class Form1
         Dim ThreadIndex As Integer = (AcceptCount Mod _ThreadNumber)
         Dim SocketHandler As System.Net.Sockets.Socket
         Dim CountUserCount As Integer
-        Dim TheradUser As Integer
+        Dim ThreadUser As Integer
 
         'Acceptは一度一つのみ
         MREventUser.Reset()
@@ -420,15 +420,15 @@ Public Class Form1
 
             'ユーザー数の一番少ないスレッド番号のThreadIndexを取得
             CountUserCount = ThreadUserCount(0)
-            TheradUser = 0
+            ThreadUser = 0
 
             For uIndex = 1 To _ThreadNumber - 1
                 If CountUserCount > ThreadUserCount(uIndex) Then
                     CountUserCount = ThreadUserCount(uIndex)
-                    TheradUser = uIndex
+                    ThreadUser = uIndex
                 End If
             Next
-            ThreadIndex = TheradUser
+            ThreadIndex = ThreadUser
 
             '接続したユーザーのThreadIndexを設定
             ReDim Preserve Thread_ClientAccesses(ClientAccesses.Count)
